@@ -36,9 +36,6 @@ Module Arrea
 
     Sub Main()
 
-        Dim i_cont, i_mas, i_ord As Int64                 '--Índices de bucles FOR
-        Dim i_mes_ag As Int64                   '--Índice que apunta al mes de calculo (para saber que mes es en FOR)
-
         'INICIALIZACIÓN, ETAPA 0: ANTES DE ENTRAR VARIABLES Y CALCULOS
         '--Creacion del arcivo errores y lectura de archivos de control---------------
         Codigo_Error = ""
@@ -52,6 +49,16 @@ Module Arrea
             sw_errores.WriteLine("Licencia Caducada")
             Fin_Programa()
         End If
+
+        Simulacion()
+        Fin_Programa()
+
+    End Sub
+
+    Sub Simulacion()
+
+        Dim i_cont, i_mas, i_ord As Int64                 '--Índices de bucles FOR
+        Dim i_mes_ag As Int64                   '--Índice que apunta al mes de calculo (para saber que mes es en FOR)
 
         If Lectura_Control() > 0 Then Fin_Programa()    '--Lectura archivo control Ent_control.csv
 
@@ -221,7 +228,6 @@ Module Arrea
         Next id_mes
 
         Escribe_Res_Porc_Fallos()
-        Fin_Programa()
 
     End Sub
 
@@ -443,6 +449,7 @@ Module Arrea
             Catch
             End Try
         End If
+        End
 
     End Sub
 
