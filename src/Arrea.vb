@@ -343,7 +343,7 @@ Module Arrea
                     Dim C As Double = M(i_masa).Qentr / M(i_masa).Volumen + M(i_masa).K(i_cont)
                     conc = M(i_masa).Co(i_cont) * Math.Exp(-C) + (M(i_masa).M_ent(i_cont) / C / M(i_masa).Volumen / 1000) * (1 - Math.Exp(-C))
                     M(i_masa).M_emb(i_cont) = conc * M(i_masa).Volumen * 1000
-                    M(i_masa).M_sal(i_cont) = conc * M(i_masa).Qentr * 1000
+                    M(i_masa).M_sal(i_cont) = conc * M(i_masa).Qsal * 1000
                     ' Co carries the reservoir state into the next month. That is the only way a
                     ' reservoir remembers earlier loads.
                     M(i_masa).Co(i_cont) = conc
@@ -589,25 +589,23 @@ Module Arrea
             sw_errores.WriteLine("No se encuentra el archivo Ent_Demandas.csv")
             sw_errores.WriteLine("Se asumen demandas nulas")
             Op_Dem = 0
-            Comprueba_Arch_Secund = 1
-        ElseIf File.Exists("Ent_Qeco.csv") = False AndAlso Op_Qeco = True Then
+        End If
+        If File.Exists("Ent_Qeco.csv") = False AndAlso Op_Qeco = True Then
             sw_errores.WriteLine("No se encuentra el archivo Ent_Qeco.csv")
             sw_errores.WriteLine("Se asumen caudales ecológicos cero")
             Op_Qeco = False
-            Comprueba_Arch_Secund = 1
-        ElseIf File.Exists("Ent_Temp.csv") = False AndAlso Op_Tagua = True Then
+        End If
+        If File.Exists("Ent_Temp.csv") = False AndAlso Op_Tagua = True Then
             sw_errores.WriteLine("No se encuentra el archivo Ent_Tagua.csv")
             sw_errores.WriteLine("Simulación sin datos de temperatur del agua")
             Op_Tagua = False
-            Comprueba_Arch_Secund = 1
-        ElseIf File.Exists("Ent_Qobs.csv") = False AndAlso Op_Qobs = True Then
+        End If
+        If File.Exists("Ent_Qobs.csv") = False AndAlso Op_Qobs = True Then
             sw_errores.WriteLine("No se encuentra el archivo Ent_Qobs.inp")
             sw_errores.WriteLine("Simulación sin datos de caudales observados")
             Op_Qobs = False
-            Comprueba_Arch_Secund = 1
-        Else
-            Comprueba_Arch_Secund = 0
         End If
+        Comprueba_Arch_Secund = 0
     End Function
 
     ''' <summary>
@@ -739,7 +737,7 @@ Module Arrea
     End Sub
 
     ''' <summary>
-    ''' Only a failure on a per-contaminant file returns 1. The other files only set errorProducido.
+    ''' A result file that cannot be opened is logged, sets errorProducido and returns 1.
     ''' </summary>
     Function CreaArchResultados() As Int16
         Try
@@ -747,6 +745,8 @@ Module Arrea
         Catch ex As Exception
             sw_errores.WriteLine("Archivo de resultados Sal_Caudales.csv está en uso/abierto. Debe cerrarse antes de volver a lanzar el proceso.")
             errorProducido = "Fallos en acceso escritura archivos"
+            CreaArchResultados = 1
+            Exit Function
         End Try
 
         Try
@@ -754,6 +754,8 @@ Module Arrea
         Catch ex As Exception
             sw_errores.WriteLine("Archivo de resultados Porc_Fallos.csv está en uso/abierto. Debe cerrarse antes de volver a lanzar el proceso.")
             errorProducido = "Fallos en acceso escritura archivos"
+            CreaArchResultados = 1
+            Exit Function
         End Try
 
         If Op_Qeco = True Then
@@ -762,6 +764,8 @@ Module Arrea
             Catch ex As Exception
                 sw_errores.WriteLine("Archivo de resultados Sal_Def_Eco.csv está en uso/abierto. Debe cerrarse antes de volver a lanzar el proceso.")
                 errorProducido = "Fallos en acceso escritura archivos"
+                CreaArchResultados = 1
+                Exit Function
             End Try
         End If
         For i_cont = 1 To NumTotCont

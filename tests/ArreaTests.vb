@@ -133,6 +133,13 @@ Public Class ArreaTests
         Tabla("Ent_Demandas.csv", "d1;3;", "d2;5;")
         Simula()
         Assert.Equal({17.0, 15}, {Valor("Sal_Caudales.csv", 1), Valor("Sal_Caudales.csv", 2)})
+
+        ' A demand on a reservoir: the river below gets the load of the 6 that leave, not of the 10
+        ' that enter, so it keeps the reservoir's concentration.
+        Entradas({"E;R;0;2;20;10000;0", "R;MAR;1;1;0;0;0"}, {"m1;10;0;"}, "2;0;0;0;0")
+        Tabla("Ent_Demandas.csv", "d1;4;0;")
+        Simula()
+        Assert.Equal(Valor("Sal_A.csv", 1, 1), Valor("Sal_A.csv", 1, 2), 0.000001)
     End Sub
 
     <Fact>
@@ -204,6 +211,18 @@ Public Class ArreaTests
         Assert.Equal(1S, Lectura_Cabecera_Aport())
         Assert.Equal("Error en el orden de las masas del archivo de aportaciones", errorProducido)
         sr_q.Close()
+
+        ' Missing optional files are each logged and switched off, and the run goes on.
+        Entradas({"R;MAR;0;1;0;1000;0"}, {"m1;1;"}, "1;1;0;0;0")
+        Lectura_Control()
+        Assert.Equal(0S, Comprueba_Arch_Secund())
+        Assert.Equal(0, Op_Dem)
+        Assert.False(Op_Qeco)
+        ' A result file held open by another program stops the run.
+        LecturaContaminantes()
+        Using bloqueo As New FileStream("Sal_Caudales.csv", FileMode.Create, FileAccess.Write, FileShare.None)
+            Assert.Equal(1S, CreaArchResultados())
+        End Using
         sw_errores.Close()
         Assert.Contains("Falta la etiqueta Max_ORden en el archivo Ent_Control.csv", File.ReadAllLines("Sal_rrea.err"))
         Assert.Contains("No se encuentra el archivo Ent_Aporta.csv", File.ReadAllLines("Sal_rrea.err"))
