@@ -224,8 +224,9 @@ Public Class ArreaTests
             Assert.Equal(1S, CreaArchResultados())
         End Using
         sw_errores.Close()
-        Assert.Contains("Falta la etiqueta Max_ORden en el archivo Ent_Control.csv", File.ReadAllLines("Sal_rrea.err"))
-        Assert.Contains("No se encuentra el archivo Ent_Aporta.csv", File.ReadAllLines("Sal_rrea.err"))
+        Dim log = File.ReadAllLines("Sal_rrea.err")
+        Assert.Contains("Falta la etiqueta Max_ORden en el archivo Ent_Control.csv", log)
+        Assert.Contains("No se encuentra el archivo Ent_Aporta.csv", log)
     End Sub
 
 End Class
