@@ -706,33 +706,33 @@ Module Arrea
         ReDim Tagua(Num_masas, 12)
 
 
-        For i_cont = 1 To Num_masas
-            ReDim M(i_cont).K(NumTotCont)
-            ReDim M(i_cont).Carga(NumTotCont)
-            ReDim M(i_cont).M_ent(NumTotCont)
-            ReDim M(i_cont).M_sal(NumTotCont)
-            ReDim M(i_cont).M_emb(NumTotCont)
-            ReDim M(i_cont).K20(NumTotCont)
-            ReDim M(i_cont).Porc_Fallos(NumTotCont + 1)
-            ReDim M(i_cont).Co(NumTotCont)
+        For i_mas = 1 To Num_masas
+            ReDim M(i_mas).K(NumTotCont)
+            ReDim M(i_mas).Carga(NumTotCont)
+            ReDim M(i_mas).M_ent(NumTotCont)
+            ReDim M(i_mas).M_sal(NumTotCont)
+            ReDim M(i_mas).M_emb(NumTotCont)
+            ReDim M(i_mas).K20(NumTotCont)
+            ReDim M(i_mas).Porc_Fallos(NumTotCont + 1)
+            ReDim M(i_mas).Co(NumTotCont)
         Next
 
         '--Inicializacion a cero de las masas--
-        For i_cont = 1 To Num_masas
+        For i_mas = 1 To Num_masas
             For i_meses = 1 To 12
-                Qeco(i_cont, i_meses) = 0.0#
-                Dem(i_cont, i_meses) = 0.0#
+                Qeco(i_mas, i_meses) = 0.0#
+                Dem(i_mas, i_meses) = 0.0#
                 ' The default of 20 °C makes the temperature factor 1 when no Ent_Temp.csv is
                 ' read.
-                Tagua(i_cont, i_meses) = 20.0#
+                Tagua(i_mas, i_meses) = 20.0#
             Next i_meses
         Next
 
-        For i_cont = 1 To Num_masas
-            For i_ord = 1 To NumTotCont
-                M(i_cont).Co(i_ord) = 0
-            Next i_ord
-        Next i_cont
+        For i_mas = 1 To Num_masas
+            For i_cont = 1 To NumTotCont
+                M(i_mas).Co(i_cont) = 0
+            Next i_cont
+        Next i_mas
 
     End Sub
 
