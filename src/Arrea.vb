@@ -473,7 +473,7 @@ Module Arrea
         ' first blank line. A repeated key makes dict.Add throw. Values are converted to Double
         ' using the current culture.
         While linea <> vbNullString
-            Dim words As Object = linea.Split(";"c)
+            Dim words As String() = linea.Split(";"c)
             dict.Add(words(0), words(1))
             linea = sr.ReadLine
         End While
@@ -822,8 +822,7 @@ Module Arrea
                     M(i_clin).longitud = 0
                 End If
                 For i_cont = 1 To NumTotCont
-                    Dim Carga As Double = sTemp(i_cont + 4)
-                    M(i_clin).Carga(i_cont) = Carga
+                    M(i_clin).Carga(i_cont) = sTemp(i_cont + 4)
                 Next
                 For i_cont = 1 To NumTotCont
                     M(i_clin).K20(i_cont) = sTemp(i_cont + NumTotCont + 4)
@@ -1292,7 +1291,6 @@ Module Arrea
     Sub Escribe_Resultados(i_mes_hid As Int64)
 
         'FUNCIÓN DE ESCRITURA DE LOS RESULTADOS
-        Dim id_mas As Int64
         Dim id_num_cont As Int64              'INDICE CORRESPONDIENTE A LOS DISTINTOS CONTAMINANTES
         Dim linea_g As String = ""
         Dim linea_d As String = ""
