@@ -1126,7 +1126,7 @@ Module Arrea
             For i_lin = 1 To 5
                 linea = sr_qobs.ReadLine
             Next
-            sTemp = linea.Split(Chr(9))
+            sTemp = linea.Split(vbTab)
         Else
             TipoarchQobs = 1
             sTemp = linea.Split(";")
@@ -1178,7 +1178,7 @@ Module Arrea
             For i_lin = 1 To 5
                 linea = sr_vobs.ReadLine
             Next
-            sTemp = linea.Split(Chr(9))
+            sTemp = linea.Split(vbTab)
         Else
             TipoarchVobs = 1
             sTemp = linea.Split(";")
@@ -1215,7 +1215,7 @@ Module Arrea
             If TipoarchQobs = 1 Then
                 sTemp = linea.Split(";")
             Else
-                sTemp = linea.Split(Chr(9))
+                sTemp = linea.Split(vbTab)
             End If
             For id_Qobs = 1 To Num_q_obs
                 Qobs(id_Qobs) = sTemp(id_Qobs)
@@ -1241,7 +1241,7 @@ Module Arrea
             If TipoarchVobs = 1 Then
                 sTemp = linea.Split(";")
             Else
-                sTemp = linea.Split(Chr(9))
+                sTemp = linea.Split(vbTab)
             End If
 
             For id_Vobs = 1 To Num_V_obs
